@@ -24,7 +24,7 @@ Imports System.Threading
 ''' preset name. The emitted VBScript drives the local scanner objects.
 ''' </summary>
 <DefaultProperty("Text"), _
-Xml.Serialization.XmlRoot(Namespace:="ScandAllWPS"), _
+System.Xml.Serialization.XmlRoot(Namespace:="ScandAllWPS"), _
 ToolboxData("<{0}:WebPart1 runat=server></{0}:WebPart1>")> _
 Public Class WebPart1
     Inherits Microsoft.SharePoint.WebPartPages.WebPart
@@ -305,7 +305,7 @@ L1:
     ''' Name of the preset last chosen or saved. SetProperties stores it, and the list reselects
     ''' it on the next render.
     ''' </summary>
-    <Xml.Serialization.XmlElement("Template"),
+    <System.Xml.Serialization.XmlElement("Template"),
     WebPartStorage(Storage.Personal),
     FriendlyName("Template"),
     Category("Miscellaneous"),

@@ -66,7 +66,7 @@ L0:
         Next
         Return Nothing
     End Function
-    Private Sub chkResourceSPS(ByRef culInfo As Globalization.CultureInfo)
+    Private Sub chkResourceSPS(ByRef culInfo As System.Globalization.CultureInfo)
         Dim wkName As String
         Dim key As String = culInfo.Name
 
