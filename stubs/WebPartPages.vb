@@ -98,6 +98,9 @@ Namespace Microsoft.SharePoint.WebPartPages
                 Next
             End If
             MyBase.OnInit(e)
+            ' Mono's FastCGI server loses part of an unbuffered response, so this host keeps the
+            ' response buffered; what the part writes during its events still comes first.
+            Context.Response.Buffer = True
         End Sub
 
         Private Function PersonalKey() As String

@@ -13,6 +13,7 @@ Namespace ServerSideMessaging
 <DefaultProperty("Title"), ToolboxData("<{0}:SSMessage runat=server></{0}:SSMessage>")> _
 Public Class SSMessage
     Inherits WebControl
+    Implements INamingContainer
 
 #Region "private declaration"
     Dim _strTitle As String = "Server Side Messaging v1.0"
