@@ -69,40 +69,31 @@ Namespace Microsoft.SharePoint.Portal.SiteData
     Public Class AreaListing
         Public ReadOnly Title As String
         Public ReadOnly Url As String
-        Private ReadOnly _area As Area
+        Private ReadOnly _listings As AreaListingCollection
 
-        Friend Sub New(ByVal area As Area, ByVal title As String, ByVal url As String)
-            _area = area
+        Friend Sub New(ByVal listings As AreaListingCollection, ByVal title As String, ByVal url As String)
+            _listings = listings
             Me.Title = title
             Me.Url = url
         End Sub
 
         Public Sub Update()
-            SyncLock _area.Listings
-                If Not _area.Listings.Contains(Me) Then _area.Listings.Add(Me)
+            SyncLock _listings
+                If Not _listings.Contains(Me) Then _listings.Add(Me)
             End SyncLock
         End Sub
     End Class
 
     Public Class AreaListingCollection
         Inherits List(Of AreaListing)
-        Private ReadOnly _area As Area
-
-        Friend Sub New(ByVal area As Area)
-            _area = area
-        End Sub
 
         Public Function AddListing(ByVal title As String, ByVal description As String, ByVal type As ListingType, ByVal url As String, ByVal listingTypes() As Guid) As AreaListing
-            Return New AreaListing(_area, title, url)
+            Return New AreaListing(Me, title, url)
         End Function
     End Class
 
     Public Class Area
-        Public ReadOnly Listings As AreaListingCollection
-
-        Friend Sub New()
-            Listings = New AreaListingCollection(Me)
-        End Sub
+        Public ReadOnly Listings As New AreaListingCollection()
     End Class
 
     Public Class AreaManager
