@@ -92,6 +92,7 @@ Public Class ServiceTests
         Dim url As String = Document("in.pdf", "pdf")
         Assert.Equal(0, svc.webCheckIn(url, "scanned", "Invoice", "bills", "March"))
         Assert.Equal(1, svc.webFileStatus(url))
+        Assert.Equal(2, svc.webGetVersionID(url))
         Dim fields As SPListItem = Item(url)
         Assert.Equal("Invoice", fields("Title"))
         Assert.Equal("bills", fields("Keywords"))
@@ -112,6 +113,7 @@ Public Class ServiceTests
     <Theory, InlineData("older"), InlineData("newer")>
     Public Sub ChunkedUploadStoresTheWholeDocument(ByVal version As String)
         Dim svc = Service(version)
+        Dim tempFiles() As String = Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp")
         Dim tempName As String = ""
         Assert.Equal(0, svc.webSendData(0, tempName, Text.Encoding.ASCII.GetBytes("part1-")))
         Assert.NotEqual("", tempName)
@@ -119,6 +121,19 @@ Public Class ServiceTests
         Assert.Equal(0, svc.webAddFile2(Site & "/Shared%20Documents/chunked.txt", tempName))
         Assert.Equal("part1-part2", Content("chunked.txt"))
         Assert.False(File.Exists(Path.Combine(Path.GetTempPath(), tempName)))
+        Assert.Empty(Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp").Except(tempFiles))
+        ' A temp file that webSendData did not start is neither appended to nor stored.
+        Dim other As String = Path.Combine(Path.GetTempPath(), "other-" & Guid.NewGuid().ToString("N") & ".tmp")
+        File.WriteAllText(other, "not uploaded")
+        tempName = Path.GetFileName(other)
+        Try
+            Assert.Equal(-1, svc.webSendData(1, tempName, Text.Encoding.ASCII.GetBytes("more")))
+            Assert.Equal(-1, svc.webAddFile2(Site & "/Shared%20Documents/other.txt", tempName))
+            Assert.Equal("not uploaded", File.ReadAllText(other))
+            Assert.False(File.Exists(Path.Combine(root, "Shared Documents", "other.txt")))
+        Finally
+            File.Delete(other)
+        End Try
     End Sub
 
     <Theory, InlineData("older"), InlineData("newer")>
@@ -129,6 +144,11 @@ Public Class ServiceTests
         Assert.Equal("Receipt", Item(url)("Title"))
         Assert.Equal("April", Item(url)("Description"))
         Assert.Equal(-3, svc.AddFileProperty(Missing, "", "", ""))
+        ' Checked out by another user, the fields can't be set.
+        svc.webCheckOut(url)
+        HttpContext.Current.User = New GenericPrincipal(New GenericIdentity("CORP\other"), New String() {})
+        Assert.Equal(-2, svc.AddFileProperty(url, "Bill", "tax", "May"))
+        Assert.Equal("Receipt", Item(url)("Title"))
     End Sub
 
     <Theory, InlineData("older"), InlineData("newer")>

@@ -7,6 +7,7 @@ Imports System.Web
 Namespace Microsoft.SharePoint
 
     Public Class SPSite
+        Implements IDisposable
         Private ReadOnly _url As String
 
         Public Sub New(ByVal requestUrl As String)
@@ -46,12 +47,17 @@ Namespace Microsoft.SharePoint
         Public Function OpenWeb() As SPWeb
             Return New SPWeb(_url)
         End Function
+
+        ' This stand-in holds nothing to release.
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class SPUserToken
     End Class
 
     Public Class SPWeb
+        Implements IDisposable
         Private ReadOnly _url As String
 
         Friend Sub New(ByVal siteUrl As String)
@@ -99,6 +105,10 @@ Namespace Microsoft.SharePoint
         Public Shared Function OriginalBaseUrl(ByVal request As HttpRequest) As String
             Return request.Url.GetLeftPart(UriPartial.Path)
         End Function
+
+        ' This stand-in holds nothing to release.
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
     Public Class SPUser
@@ -283,7 +293,8 @@ Namespace Microsoft.SharePoint
         End Property
     End Class
 
-    ' A document's list item; values set through Item are stored by Update.
+    ' A document's list item; values set through Item are stored by Update, into the checked-out
+    ' document (only its user may) or else as a new version.
     Public Class SPListItem
         Private Shared ReadOnly fieldTitles() As String = {"Name", "Title", "Keywords", "Description"}
         Private ReadOnly _state As DocumentState
@@ -313,6 +324,10 @@ Namespace Microsoft.SharePoint
         End Property
 
         Public Sub Update()
+            If _state.CheckOutStatus <> SPFile.SPCheckOutStatus.None AndAlso _state.CheckedOutBy <> LibraryStore.CurrentLogin() Then
+                Throw New UnauthorizedAccessException("The file is checked out by " & _state.CheckedOutBy & ".")
+            End If
+            If _state.CheckOutStatus = SPFile.SPCheckOutStatus.None Then _state.NewVersion(_state.UIVersion + 1)
             SyncLock _state
                 _state.Fields.Clear()
                 For Each pair In _values

@@ -25,6 +25,8 @@ Public Class ScandAllConnService
     Dim TITLE As String
     Dim KEYWORDS As String
     Dim DESCRIPTION As String
+    ' Names of the temp files that webSendData started and webAddFile2 has not stored yet
+    Shared ReadOnly sentTempFiles As New System.Collections.Concurrent.ConcurrentDictionary(Of String, Boolean)
 
     Private Sub LogOut(ByVal outStr As String)
         'log file output
@@ -143,10 +145,14 @@ L0:
             End If
         End If
 
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webFolderExist-07: RC=" & RC.ToString)
         Return RC
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         LogOut("webFolderExist-99: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return Err.Number
 
@@ -183,11 +189,15 @@ L0:
             End If
         End If
 
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webFileStatus-06: RC=" & RC.ToString)
 
         Return RC
 
 L1:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         LogOut("webFileStatus-99: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return -1
 
@@ -222,11 +232,15 @@ L1:
             End If
         End If
 
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webGetFileCheckOutBy-3: RC=" & CheckedOutBy.ToString)
 
         Return CheckedOutBy
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         LogOut("webGetFileCheckOutBy-4: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return ""
 
@@ -286,10 +300,14 @@ L0:
             RC = -3
         End If
 
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webCheckIn-07: RC=" & RC.ToString)
         Return RC
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         LogOut("webCheckIn-99: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return Err.Number
 
@@ -319,16 +337,24 @@ L0:
                 targetFile.CheckOut()
                 RC = 0
             Else
+                targetWeb.Dispose()
+                sitex.Dispose()
                 Return (-2)
             End If
         Else
+            targetWeb.Dispose()
+            sitex.Dispose()
             Return (-3)
         End If
 
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webCheckOut-06: RC=" & RC.ToString)
         Return RC
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         LogOut("webCheckOut-99: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return Err.Number
 
@@ -361,10 +387,14 @@ L0:
         targetFile.Publish("")
         RC = 0
 
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("Publish-4: RC=" & RC.ToString)
         Return RC
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         RC = Err.Number
         LogOut("Publish-5: URL=" & strFileUrl & ", File=" & strFileName _
                 & ", EC=" & Err.Number.ToString & ", Desc=" & Err.Description _
@@ -407,10 +437,14 @@ L0:
         End If
 
         Dim RC As Integer = 0
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webAddFile-09: RC=" & RC.ToString)
         Return RC
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         If (Err.Number = 5) Then
             ' Access Denied
             RC = -2
@@ -442,9 +476,13 @@ L0:
             filePath = GetTempFileNameX()
             LogOut("webSendData-015: filePath=" & filePath)
             tmpFileName = System.IO.Path.GetFileName(filePath)
+            sentTempFiles(tmpFileName) = True
             LogOut("webSendData-016: tmpFileName=" & tmpFileName)
         Else
             filePath = GetTempPathX() & System.IO.Path.GetFileName(tmpFileName)
+            If Not sentTempFiles.ContainsKey(System.IO.Path.GetFileName(tmpFileName)) Then
+                Throw New FileNotFoundException("webSendData-018: " & tmpFileName & " was not started here")
+            End If
             LogOut("webSendData-017: filePath=" & filePath)
         End If
 
@@ -457,6 +495,7 @@ L0:
         Return 0
 
 L0:
+        If fs IsNot Nothing Then fs.Close()
         LogOut("webSendData-99: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return -1
 
@@ -474,6 +513,9 @@ L0:
         LogOut("webAddFile2-02")
         Dim filePath As String = GetTempPathX() & System.IO.Path.GetFileName(tmpFileName)
         LogOut("webAddFile2-03: filePath=" & filePath)
+        If Not sentTempFiles.ContainsKey(System.IO.Path.GetFileName(tmpFileName)) Then
+            Throw New FileNotFoundException("webAddFile2-031: " & tmpFileName & " was not sent here")
+        End If
         Dim fs As FileStream = File.OpenRead(filePath)
         LogOut("webAddFile2-04")
         Dim srcStream As Stream = fs
@@ -505,15 +547,19 @@ L0:
         fs.Close()
         LogOut("webAddFile2-15")
 
-        File.Delete(filePath)
+        If sentTempFiles.TryRemove(System.IO.Path.GetFileName(tmpFileName), Nothing) Then File.Delete(filePath)
 
         Dim RC As Integer = 0
 
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webAddFile2-16: RC=" & RC.ToString)
 
         Return RC
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         Dim [eNum] As Integer = Err.Number
         Dim eStr As String = Err.Description
         LogOut("webAddFile2-96: EC=" & [eNum].ToString & ", Desc=" & eStr)
@@ -530,7 +576,7 @@ L0:
 
         If fs IsNot Nothing Then fs.Close()
         LogOut("webAddFile2-98: filePath=" & filePath)
-        File.Delete(filePath)
+        If sentTempFiles.TryRemove(System.IO.Path.GetFileName(tmpFileName), Nothing) Then File.Delete(filePath)
 
         LogOut("webAddFile2-99: RC=" & RC.ToString)
 
@@ -556,12 +602,14 @@ L0:
 
         strFileFullUrl = ReparseURL(strFileFullUrl)
 
-        On Error Resume Next
         Dim sitex As SPSite = New SPSite(strFileFullUrl)
         Dim targetWeb As SPWeb = sitex.OpenWeb()
         chkResourceSPS(targetWeb.Locale)
         Dim spFileTarget As SPFile = targetWeb.GetFile(strFileFullUrl)
+        ' The item of a missing file fails; Exists below then gives -3.
+        On Error Resume Next
         Dim item As SPListItem = spFileTarget.Item
+        On Error GoTo L0
 
         If spFileTarget.Exists Then
             LogOut("AddFileProperty-02:")
@@ -579,14 +627,20 @@ L0:
         Else
             LogOut("AddFileProperty-03:")
             RC = -3
+            targetWeb.Dispose()
+            sitex.Dispose()
             Return RC
         End If
 
         RC = 0
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("AddFileProperty-04:")
         Return RC
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         LogOut("AddFileProperty-99: EC=" & Err.Number.ToString _
                 & ", Desc=" & Err.Description)
         RC = -2
@@ -621,10 +675,14 @@ L0:
             End Select
         Next
 
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webGetFieldList-03: RC=" & RC.ToString)
         Return RC
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         LogOut("webGetFieldList-99: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return (-1)
 
@@ -645,10 +703,14 @@ L0:
         Dim spFileTarget As SPFile = targetWeb.GetFile(strInFileUrl)
 
         RC = spFileTarget.UIVersion
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webGetVersionID-02: RC=" & RC.ToString)
         Return RC
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         LogOut("webGetVersionID-99: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return (-1)
 
@@ -675,10 +737,14 @@ L0:
             spFileTarget.Versions.DeleteByID(i)
         Next
         webDeleteVersions = True
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webDeleteVersions-02: RC=" & webDeleteVersions.ToString)
         Return webDeleteVersions
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         webDeleteVersions = False
         LogOut("webDeleteVersions-03: EC=" & Err.Number.ToString & ", Desc=" & Err.Description & ", RC=" & webDeleteVersions.ToString)
 
@@ -722,6 +788,7 @@ L0:
         DestURL = Replace(SrcURL, strOrgName, strShortName, 1, 1)
 
         Dim sitex As SPSite = New SPSite(DestURL)
+        sitex.Dispose()
         LogOut("ReparseURL-03: ReparseURL(short)=" & DestURL)
         Return DestURL
 
@@ -756,10 +823,12 @@ L0:
         profile = profileManager.GetUserProfile(userAccount)
         strpersonal = System.Web.HttpUtility.UrlDecode(profile.PersonalUrl.AbsolutePath)
 
+        sspSite.Dispose()
         LogOut("webPersonalPath-03: getPersonalURL=" & strpersonal)
         Return strpersonal
 
 L0:
+        If sspSite IsNot Nothing Then sspSite.Dispose()
         LogOut("webPersonalPath-99: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return ""
     End Function
@@ -777,10 +846,14 @@ L0:
         Dim sitex As SPSite = New SPSite(strUrl)
         Dim targetWeb As SPWeb = sitex.OpenWeb()
         strUser = targetWeb.CurrentUser.LoginName
+        targetWeb.Dispose()
+        sitex.Dispose()
         LogOut("webGetLoginUser-02: User=" & strUser)
         Return strUser
 
 L0:
+        If targetWeb IsNot Nothing Then targetWeb.Dispose()
+        If sitex IsNot Nothing Then sitex.Dispose()
         LogOut("webGetLoginUser-99: EC=" & Err.Number.ToString & ", Desc=" & Err.Description)
         Return ""
 

@@ -27,6 +27,8 @@ Public Class ScandAllConnService
     Dim TITLE As String
     Dim KEYWORDS As String
     Dim DESCRIPTION As String
+    ' Names of the temp files that webSendData started and webAddFile2 has not stored yet
+    Shared ReadOnly sentTempFiles As New System.Collections.Concurrent.ConcurrentDictionary(Of String, Boolean)
     
 #End Region
 
@@ -314,8 +316,6 @@ L0:
             If fStatus = SPFile.SPCheckOutStatus.None Then
                 file.CheckOut()
             End If
-            file.CheckIn(strCheckInComment)
-            rc = 0
 
 
             Dim oSPListItem As SPListItem = file.Item()
@@ -332,6 +332,8 @@ L0:
                 End If
             Next
             oSPListItem.Update()
+            file.CheckIn(strCheckInComment)
+            rc = 0
         Else
             rc = -3
         End If
@@ -522,8 +524,12 @@ L0:
         If sendMode = 0 Then
             wkDname = GetTempFileNameX()
             tmpFileName = Path.GetFileName(wkDname)
+            sentTempFiles(tmpFileName) = True
         Else
             wkDname = GetTempPathX() & Path.GetFileName(tmpFileName)
+            If Not sentTempFiles.ContainsKey(Path.GetFileName(tmpFileName)) Then
+                Throw New FileNotFoundException("webSendData: " & tmpFileName & " was not started here")
+            End If
         End If
         Dim wkFstrm As New FileStream(wkDname, FileMode.Append)
         wkFstrm.Write(byteContext, 0, byteContext.Length)
@@ -531,6 +537,7 @@ L0:
         wkFstrm.Close()
         Return 0
 L0:
+        If wkFstrm IsNot Nothing Then wkFstrm.Close()
         Me.LogOut("webSendData: EC=" & Err.Number.ToString() & ", Desc=" & Err.Description)
         Return -1
     End Function
@@ -543,6 +550,9 @@ L0:
         Dim wkFstrm As FileStream
 
         wkDname = GetTempPathX() & Path.GetFileName(tmpFileName)
+        If Not sentTempFiles.ContainsKey(Path.GetFileName(tmpFileName)) Then
+            Throw New FileNotFoundException("webAddFile2: " & tmpFileName & " was not sent here")
+        End If
         wkFstrm = File.OpenRead(wkDname)
         Dim byteContext(CInt(wkFstrm.Length - 1)) As Byte
         wkFstrm.Read(byteContext, 0, CInt(wkFstrm.Length))
@@ -570,7 +580,7 @@ L0:
             LogOut("Files.Add(2) start")
             web.Files.Add(strFileFullUrl, byteContext, True)
         End If
-        File.Delete(wkDname)
+        If sentTempFiles.TryRemove(Path.GetFileName(tmpFileName), Nothing) Then File.Delete(wkDname)
 
         '***************************************************************************************************
         '* Dispose Current Context
@@ -585,7 +595,7 @@ L0:
         If wkFstrm IsNot Nothing Then
             wkFstrm.Close()
         End If
-        File.Delete(wkDname)
+        If sentTempFiles.TryRemove(Path.GetFileName(tmpFileName), Nothing) Then File.Delete(wkDname)
 
         '***************************************************************************************************
         '* Dispose Current Context
@@ -612,14 +622,14 @@ L0:
         Dim current_response As New System.Web.HttpResponse(Nothing)
         Dim current_context As New System.Web.HttpContext(current_request, current_response)
 
-        On Error Resume Next
-
-
         Dim web As SPWeb = SPControl.GetContextWeb(current_context)
         chkResourceSPS(web.Locale)
 
         Dim pFile As SPFile = web.GetFile(strFileFullUrl)
+        ' The item of a missing file fails; Exists below then gives -3.
+        On Error Resume Next
         Dim oSPListItem As SPListItem = pFile.Item()
+        On Error GoTo L0
         If pFile.Exists Then
             Dim oSPField As SPField
             For Each oSPField In oSPListItem.Fields
@@ -918,6 +928,7 @@ L0:
 
         If tmpDir.Length = 0 Then
             Dim tmpName As String = Path.GetTempFileName()
+            File.Delete(tmpName)
             GetTempPathX = Path.GetTempPath()
             LogOut("GetTempPathX-01: " & GetTempPathX)
             Return GetTempPathX
