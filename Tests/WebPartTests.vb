@@ -140,10 +140,18 @@ Public Class WebPartTests
 
     <Fact>
     Public Sub TheLastChosenPresetIsSelectedOnTheNextVisit()
-        Choose(server.GetPage(Page), "Duplex (PDF)")
+        server.PostBack(Page, server.GetPage(Page), "__EVENTTARGET", "ScanPart$selTemp", "ScanPart$selTemp", "Duplex (PDF)",
+                        "ScanPart$Site", "/sites/scan", "ScanPart$FileName", "invoice", "ScanPart$Checkin", "on", "ScanPart$Password", "secret")
+        Dim trace As String = Path.Combine(server.TraceDir, "ScandAllWPS.log")
+        Dim traced As Integer = File.ReadAllText(trace).Length
         Dim html As String = server.GetPage(Page)
         Assert.Equal("Duplex (PDF)", Field(html, "selTemp"))
         Assert.Equal("4", Field(html, "SaveType"))
+        ' The site, file name and check-in are kept with the preset; the password is not.
+        Assert.Equal("/sites/scan", Field(html, "Site"))
+        Assert.Equal("invoice", Field(html, "FileName"))
+        Assert.Equal("on", Field(html, "Checkin"))
+        Assert.Contains("m_strPassword=" & Environment.NewLine, File.ReadAllText(trace).Substring(traced))
     End Sub
 
     <Fact>

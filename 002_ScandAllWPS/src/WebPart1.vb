@@ -54,12 +54,12 @@ Public Class WebPart1
 #End Region
 
 #Region "Custom Property Declarations"
-    Private m_strPassword As String
+    Private m_strPassword As String = ""
 
     Private m_preTemplateName As String
     Private m_strSite As String = ""
-    Private m_strFolder As String
-    Private m_strFileName As String
+    Private m_strFolder As String = ""
+    Private m_strFileName As String = ""
     Private m_bCheckIn As Boolean
     Private m_bSiteBrowse As Boolean
     Private m_bDebugMsg As Boolean
@@ -200,8 +200,9 @@ L1:
 
 #Region "Web Part Property"
     ''' <summary>
-    ''' These properties use Storage.Personal, so every user has their own stored copy. Only
-    ''' ProductKind and DebugMsg are Browsable and shown in the tool pane.
+    ''' These properties use Storage.Personal, so every user has their own stored copy, all but
+    ''' Password, which is not stored. Only ProductKind and DebugMsg are Browsable and shown in
+    ''' the tool pane.
     ''' </summary>
     <WebPartStorage(Storage.Personal),
     FriendlyName("Site"),
@@ -284,7 +285,7 @@ L1:
         End Set
     End Property
 
-    <WebPartStorage(Storage.Personal),
+    <WebPartStorage(Storage.None),
     FriendlyName("Password"),
     Category("Miscellaneous"),
     Browsable(False),
@@ -535,12 +536,6 @@ connect:
         LogOut("CreateChildControls() start")
 
         chkResourceSPS(Nothing)
-
-        m_strPassword = ""
-        m_strSite = ""
-        m_strFolder = ""
-        m_strFileName = ""
-        m_bCheckIn = False
 
         ' Fixed IDs keep each UniqueID the same on every request. The script and the
         ' Request.Form lookups both use UniqueID.

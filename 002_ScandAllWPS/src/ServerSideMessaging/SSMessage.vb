@@ -210,6 +210,7 @@ Public Class SSMessage
     ''' take effect in the same response.
     ''' </summary>
     Protected Overrides Sub OnPreRender(ByVal ecx As EventArgs)
+        MyBase.OnPreRender(ecx)
         Dim lbl1 As Label = CType(Me.FindControl("lblmsg"), Label)
         lbl1.Text = _strErrorMessage
         Select Case _ButtonType
