@@ -48,8 +48,7 @@ L0:
 
     Private Function chkRscStr(ByRef rscMng As ResourceManager, ByVal rscName As String) As String
         On Error GoTo L0
-        Dim tmpStr As String = rscMng.GetString(rscName)
-        Return tmpStr
+        Return rscMng.GetString(rscName)
 
 L0:
         Return Nothing
@@ -518,7 +517,6 @@ L0:
         End If
         Dim fs As FileStream = File.OpenRead(filePath)
         LogOut("webAddFile2-04")
-        Dim srcStream As Stream = fs
         LogOut("webAddFile2-05")
         strFileFullUrl = ReparseURL(strFileFullUrl)
         LogOut("webAddFile2-06: strFileFullUrl=" & strFileFullUrl)
@@ -532,14 +530,14 @@ L0:
             LogOut("webAddFile2-10")
             If spFileTarget.Exists Then
                 LogOut("webAddFile2-11: SaveBinary() start")
-                spFileTarget.SaveBinary(srcStream)
+                spFileTarget.SaveBinary(fs)
             Else
                 LogOut("webAddFile2-12: Files.Add(1) start")
-                targetWeb.Files.Add(strFileFullUrl, srcStream, True)
+                targetWeb.Files.Add(strFileFullUrl, fs, True)
             End If
         Else
             LogOut("webAddFile2-13: Files.Add(2) start")
-            targetWeb.Files.Add(strFileFullUrl, srcStream, True)
+            targetWeb.Files.Add(strFileFullUrl, fs, True)
         End If
 
         LogOut("webAddFile2-14")
@@ -864,17 +862,14 @@ L0:
         Dim strPath As String
 
         If tmpDir.Length = 0 Then
-            Dim tmpFile As String
-            tmpFile = System.IO.Path.GetTempFileName()         ' Get TMP path
-            strPath = tmpFile
+            strPath = System.IO.Path.GetTempFileName()         ' Get TMP path
             LogOut("GetTempFileNameX-01: " & strPath)
             Return strPath
         End If
 
 L0:
         If tmpDir.Length = 0 Then
-            Dim strTmp As String = "GetTempFileNameX-02: " & System.IO.Path.GetTempPath()
-            LogOut(strTmp)
+            LogOut("GetTempFileNameX-02: " & System.IO.Path.GetTempPath())
         End If
 
         If winDir.Length = 0 Then winDir = _
@@ -918,8 +913,7 @@ L0:
 
 L0:
         If tmpDir.Length = 0 Then
-            Dim strTmp As String = "GetTempPathX-02: " & System.IO.Path.GetTempPath()
-            LogOut(strTmp)
+            LogOut("GetTempPathX-02: " & System.IO.Path.GetTempPath())
         End If
 
         If winDir.Length = 0 Then winDir = _

@@ -51,8 +51,7 @@ L0:
 
     Private Function chkRscStr(ByRef rscMng As System.Resources.ResourceManager, ByVal rscName As String) As String
         On Error GoTo L0
-        Dim wkName As String = rscMng.GetString(rscName)
-        Return wkName
+        Return rscMng.GetString(rscName)
 L0:
         Return Nothing
     End Function
@@ -431,7 +430,7 @@ L0:
         '// Creates the topology manager and gets a portal site by using 
         '// the uri.
         Dim topManager As TopologyManager = New TopologyManager()
-        Dim portalSite As PortalSite = CType(topManager.PortalSites(uriPortal), PortalSite)
+        Dim portalSite As PortalSite = topManager.PortalSites(uriPortal)
 
         '// Creates a portal context for that portal.
         Dim portalContext As PortalContext = PortalApplication.GetContext(portalSite)
@@ -850,8 +849,8 @@ L0:
         Dim upm As New UserProfileManager(portalContext)
         Dim upp As UserProfile = upm.GetUserProfile(userAccount)
 
-        Dim personalUri As Object = New Uri(upp.PersonalUrl)
-        Dim getPersonalURL As String = System.Web.HttpUtility.UrlDecode(CStr(personalUri.AbsolutePath))
+        Dim personalUri As Uri = New Uri(upp.PersonalUrl)
+        Dim getPersonalURL As String = System.Web.HttpUtility.UrlDecode(personalUri.AbsolutePath)
         LogOut("webPersonalPath(E): getPersonalURL=" & getPersonalURL)
         Return getPersonalURL
 
