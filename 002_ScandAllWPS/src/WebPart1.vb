@@ -1208,36 +1208,36 @@ connect:
 
 
         '20090514
-        Dim m_strGetSite As String
+        Dim strSitePath As String
         ' Site path from the page URL, decoded and cut at the last slash. Example:
         ' /sites/team/default.aspx gives /sites/team. A page at the root such as /default.aspx
         ' gives an empty string, which becomes /. AbsolutePath always starts with /, so
         ' LastIndexOf never returns -1 here.
-        m_strGetSite = Context.Request.Url.AbsolutePath
-        m_strGetSite = HttpUtility.UrlDecode(m_strGetSite)
-        m_strGetSite = m_strGetSite.Substring(0, m_strGetSite.LastIndexOf("/"))
+        strSitePath = Context.Request.Url.AbsolutePath
+        strSitePath = HttpUtility.UrlDecode(strSitePath)
+        strSitePath = strSitePath.Substring(0, strSitePath.LastIndexOf("/"))
 
-        If m_strGetSite = "" Then
-            m_strGetSite = "/"
-        ElseIf m_strGetSite = "/MySite" Then
-            m_strGetSite = m_strUserTag
+        If strSitePath = "" Then
+            strSitePath = "/"
+        ElseIf strSitePath = "/MySite" Then
+            strSitePath = m_strUserTag
 
             Dim intGetName As Integer
             ' On a /MySite page the personal site is built from the user tag. Example:
             ' CORP.user1 has its dot at index 4, keeps "user1" and becomes /personal/user1. A
             ' tag with no dot, or a dot at index 0, is used whole.
-            intGetName = m_strGetSite.IndexOf(".")
+            intGetName = strSitePath.IndexOf(".")
             If intGetName > 0 Then
-                m_strGetSite = m_strGetSite.Substring(intGetName + 1)
+                strSitePath = strSitePath.Substring(intGetName + 1)
             End If
-            m_strGetSite = "/personal/" + m_strGetSite
+            strSitePath = "/personal/" + strSitePath
         End If
 
-        LogOut("SitePath=" + m_strGetSite)
+        LogOut("SitePath=" + strSitePath)
         Dim strSiteLiteral As String
         ' This is the one value here that goes through toScriptLiteral before it is put into
         ' the script.
-        strSiteLiteral = toScriptLiteral(m_strGetSite)
+        strSiteLiteral = toScriptLiteral(strSitePath)
         Dim sTahoe As String
         Dim sTahoeLite As String
 
@@ -1703,11 +1703,11 @@ connect:
 
     private function changeMark(preUserName As String) As String
 
-        Dim CBold As Integer
+        Dim posBackslash As Integer
 
-        CBold = InStr(preUserName, "\")
-        If CBold > 0 Then
-            return Left(preUserName, CBold - 1) + "." + Right(preUserName, Len(preUserName) - CBold)
+        posBackslash = InStr(preUserName, "\")
+        If posBackslash > 0 Then
+            return Left(preUserName, posBackslash - 1) + "." + Right(preUserName, Len(preUserName) - posBackslash)
         else
             return preUserName
         end if
@@ -1875,11 +1875,11 @@ connect:
         LogOut("SPControl.GetContextSite(Context).HostName: " + SPControl.GetContextSite(Context).HostName)
         m_strHost = SPControl.GetContextSite(Context).HostName
         m_strHost = SPControl.GetContextSite(Context).Url.Split("/"c)(2)
-        Dim strTesst As String
-        strTesst = SPControl.GetContextSite(Context).Protocol
+        Dim strProtocol As String
+        strProtocol = SPControl.GetContextSite(Context).Protocol
         ' For https the host gets ",1" appended, e.g. srv becomes srv,1. The script passes
         ' this string on unchanged as HostName and to ConnectOpen.
-        If strTesst = "https:" Then m_strHost = m_strHost + ",1"
+        If strProtocol = "https:" Then m_strHost = m_strHost + ",1"
 
         m_strURL = SPControl.GetContextSite(Context).Url
         LogOut("Host name: " + m_strHost + "    URL : " + m_strURL)
@@ -2358,10 +2358,10 @@ ErrExit:
     ''' </summary>
     private function replaceString(str1 As String, str2 As String) As String
         Dim ws As String
-        Dim S1 As Integer
+        Dim posPercent As Integer
 
-        S1 = InStr(str1, "%")
-        ws = Left(str1, S1 - 1) + str2 + Right(str1, Len(str1) - S1)
+        posPercent = InStr(str1, "%")
+        ws = Left(str1, posPercent - 1) + str2 + Right(str1, Len(str1) - posPercent)
         return ws
     end function
 

@@ -209,8 +209,8 @@ Public Class SSMessage
     ''' This runs after the postback click events, so a handler's changes to Message or ButtonType
     ''' take effect in the same response.
     ''' </summary>
-    Protected Overrides Sub OnPreRender(ByVal ecx As EventArgs)
-        MyBase.OnPreRender(ecx)
+    Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
+        MyBase.OnPreRender(e)
         Dim lbl1 As Label = CType(Me.FindControl("lblmsg"), Label)
         lbl1.Text = _strErrorMessage
         Select Case _ButtonType
