@@ -384,9 +384,7 @@ L1:
                                ByVal rscName As String) As String
         On Error GoTo ErrExit
 
-        Dim rtn As String
-        rtn = rscMng.GetString(rscName)
-        Return rtn
+        Return rscMng.GetString(rscName)
 
 ErrExit:
         Return Nothing
@@ -403,8 +401,7 @@ ErrExit:
         Dim rtn As String
         For Each rm In rscMngAry
             rtn = chkRscStr(rm, rscName)
-            If rtn Is Nothing Then
-            Else
+            If rtn IsNot Nothing Then
                 Return rtn
             End If
         Next rm
@@ -621,7 +618,7 @@ connect:
         If drpDirection.Items.Count = 0 Then
             drpDirection.Items.Insert(0, New ListItem(_portrait, "0"))
             drpDirection.Items.Insert(1, New ListItem(_landscape, "1"))
-            drpDirection.SelectedValue = "0"
+            drpDirection.SelectedValue = Default_Direction
         End If
 
     End Sub
@@ -636,7 +633,7 @@ connect:
             drpFeedMode.Items.Insert(0, New ListItem(_flatbed, "0"))
             drpFeedMode.Items.Insert(1, New ListItem(_adf1, "1"))
             drpFeedMode.Items.Insert(2, New ListItem(_adf2, "2"))
-            drpFeedMode.SelectedValue = "1"
+            drpFeedMode.SelectedValue = Default_FeedMode
         End If
 
     End Sub
@@ -647,7 +644,7 @@ connect:
             drpImageType.Items.Insert(0, New ListItem(_black, "0"))
             drpImageType.Items.Insert(1, New ListItem(_gray, "1"))
             drpImageType.Items.Insert(2, New ListItem(_color, "2"))
-            drpImageType.SelectedValue = "0"
+            drpImageType.SelectedValue = Default_ImageType
         End If
 
     End Sub
@@ -665,7 +662,7 @@ connect:
             drpPageSize.Items.Insert(7, New ListItem("Letter (8.5x11in)", "7"))
             drpPageSize.Items.Insert(8, New ListItem("Legal (8.5x14in)", "8"))
             drpPageSize.Items.Insert(9, New ListItem("Executive (7.25x10.5in)", "9"))
-            drpPageSize.SelectedValue = "1"
+            drpPageSize.SelectedValue = Default_PageSize
         End If
 
     End Sub
@@ -702,7 +699,7 @@ connect:
             drpSaveFormat.Items.Insert(2, New ListItem("MULTIPAGE TIFF", "2"))
             drpSaveFormat.Items.Insert(3, New ListItem("JFIF(JPEG)", "3"))
             drpSaveFormat.Items.Insert(4, New ListItem("Adobe PDF", "4"))
-            drpSaveFormat.SelectedValue = "2"
+            drpSaveFormat.SelectedValue = Default_SaveFormat
         End If
 
     End Sub
@@ -2357,12 +2354,10 @@ ErrExit:
     ''' and "A" gives "Delete A?".
     ''' </summary>
     private function replaceString(str1 As String, str2 As String) As String
-        Dim ws As String
         Dim posPercent As Integer
 
         posPercent = InStr(str1, "%")
-        ws = Left(str1, posPercent - 1) + str2 + Right(str1, Len(str1) - posPercent)
-        return ws
+        return Left(str1, posPercent - 1) + str2 + Right(str1, Len(str1) - posPercent)
     end function
 
     ''' <summary>
